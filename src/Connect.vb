@@ -45,7 +45,7 @@ Public Class Connect
     Private Sub AddCommands()
 
         ' Add a command to the Commands collection:
-        copyCommand = AddCommand("Test", "Test", "Test", "Test", 19)
+        copyCommand = AddCommand("VBVSAddmin.Connect.Test", "Test", "Test", "Test", 19)
 
     End Sub
 

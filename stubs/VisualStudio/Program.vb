@@ -22,13 +22,13 @@ Module Program
         For Each barName As String In {"Tools", "Edit", "Code Window"}
             Console.WriteLine(barName & ":")
             For Each control As Control In ide.Bars(barName).Controls
-                Console.WriteLine("  " & control.Caption & If(control.CommandName Is Nothing, "", " (" & Describe(QueryStatus(target, control.CommandName)) & ")"))
+                Console.WriteLine("  " & control.Caption & If(control.CommandName Is Nothing, "", " (" & QueryStatus(target, control.CommandName) & ")"))
             Next
         Next
 
         Dim commandName As String = Console.ReadLine()
         Do While commandName IsNot Nothing
-            If (QueryStatus(target, commandName) And EnvDTE.vsCommandStatus.vsCommandStatusEnabled) <> 0 Then
+            If QueryStatus(target, commandName) = "Enabled" Then
                 Dim handled As Boolean
                 target.Exec(commandName, EnvDTE.vsCommandExecOption.vsCommandExecOptionDoDefault, Nothing, Nothing, handled)
                 Console.WriteLine(commandName & If(handled, " was handled", " was not handled"))
@@ -42,13 +42,10 @@ Module Program
         addIn.OnDisconnection(Extensibility.ext_DisconnectMode.ext_dm_HostShutdown, custom)
     End Sub
 
-    Private Function QueryStatus(target As EnvDTE.IDTCommandTarget, commandName As String) As EnvDTE.vsCommandStatus
+    ' The command's status as QueryStatus reports it: Enabled, Disabled or Unsupported.
+    Private Function QueryStatus(target As EnvDTE.IDTCommandTarget, commandName As String) As String
         Dim status As EnvDTE.vsCommandStatus = EnvDTE.vsCommandStatus.vsCommandStatusUnsupported
         target.QueryStatus(commandName, EnvDTE.vsCommandStatusTextWanted.vsCommandStatusTextWantedNone, status, Nothing)
-        Return status
-    End Function
-
-    Private Function Describe(status As EnvDTE.vsCommandStatus) As String
         If (status And EnvDTE.vsCommandStatus.vsCommandStatusEnabled) <> 0 Then Return "Enabled"
         Return If((status And EnvDTE.vsCommandStatus.vsCommandStatusSupported) <> 0, "Disabled", "Unsupported")
     End Function
