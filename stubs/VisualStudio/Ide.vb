@@ -27,6 +27,7 @@ Public Class Ide
     Public ReadOnly Commands As New CommandList()
     Public ReadOnly Bars As New Dictionary(Of String, Bar)
     Public ReadOnly DTE As EnvDTE80.DTE2 = MakeProxy(Of EnvDTE80.DTE2)()
+    Private ReadOnly commandBars As CommandBars = MakeProxy(Of CommandBars)()
 
     Public Sub New(localeID As Integer)
         Me.LocaleID = localeID
@@ -54,7 +55,7 @@ Public Class Ide
         Select Case member
             Case "get_LocaleID" : Return LocaleID
             Case "get_Commands" : Return Commands.Proxy
-            Case "get_CommandBars" : Return MakeProxy(Of CommandBars)()
+            Case "get_CommandBars" : Return commandBars
             Case "get_Item" : Return Bars(CStr(arguments(0))).Proxy
         End Select
         Return Nothing
@@ -135,10 +136,11 @@ Public Class Bar
 
     Public ReadOnly Controls As New List(Of Control)
     Public ReadOnly Proxy As CommandBar = MakeProxy(Of CommandBar)()
+    Private ReadOnly controlsProxy As CommandBarControls = MakeProxy(Of CommandBarControls)()
 
     Protected Overrides Function Answer(member As String, arguments() As Object) As Object
         Select Case member
-            Case "get_Controls" : Return MakeProxy(Of CommandBarControls)()
+            Case "get_Controls" : Return controlsProxy
             Case "get_Count" : Return Controls.Count
             Case "get_Item"
                 If TypeOf arguments(0) Is String Then Return Controls.Find(Function(control) control.Caption = CStr(arguments(0))).Proxy
