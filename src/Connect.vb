@@ -178,9 +178,9 @@ Public Class Connect
 
 	Public Sub QueryStatus(ByVal commandName As String, ByVal neededText As EnvDTE.vsCommandStatusTextWanted, ByRef status As EnvDTE.vsCommandStatus, ByRef commandText As Object) Implements EnvDTE.IDTCommandTarget.QueryStatus
 		If neededText = EnvDTE.vsCommandStatusTextWanted.vsCommandStatusTextWantedNone Then
-			' Only this full name (add-in, class, command) is enabled. Every other command name is
-			' reported as unsupported.
-			If commandName = "VBVSAddmin.Connect.VBVSAddmin" Then
+			' The add-in's two full names (add-in, class, command) are enabled, so the Test controls on
+			' the Edit and context menus can be used. Every other command name is reported as unsupported.
+			If commandName = "VBVSAddmin.Connect.VBVSAddmin" OrElse commandName = "VBVSAddmin.Connect.Test" Then
 				status = CType(EnvDTE.vsCommandStatus.vsCommandStatusEnabled + EnvDTE.vsCommandStatus.vsCommandStatusSupported, EnvDTE.vsCommandStatus)
 			Else
 				status = EnvDTE.vsCommandStatus.vsCommandStatusUnsupported

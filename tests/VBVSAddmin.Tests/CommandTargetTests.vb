@@ -3,12 +3,15 @@ Public Class CommandTargetTests
     Private ReadOnly target As EnvDTE.IDTCommandTarget = New Connect()
 
     <Fact>
-    Public Sub QueryStatusEnablesOnlyTheVBVSAddminCommand()
+    Public Sub QueryStatusEnablesOnlyTheAddInsCommands()
         Dim status As EnvDTE.vsCommandStatus
         target.QueryStatus("VBVSAddmin.Connect.VBVSAddmin", EnvDTE.vsCommandStatusTextWanted.vsCommandStatusTextWantedNone, status, Nothing)
         Assert.Equal(EnvDTE.vsCommandStatus.vsCommandStatusEnabled Or EnvDTE.vsCommandStatus.vsCommandStatusSupported, status)
 
         target.QueryStatus("VBVSAddmin.Connect.Test", EnvDTE.vsCommandStatusTextWanted.vsCommandStatusTextWantedNone, status, Nothing)
+        Assert.Equal(EnvDTE.vsCommandStatus.vsCommandStatusEnabled Or EnvDTE.vsCommandStatus.vsCommandStatusSupported, status)
+
+        target.QueryStatus("VBVSAddmin.Connect.Other", EnvDTE.vsCommandStatusTextWanted.vsCommandStatusTextWantedNone, status, Nothing)
         Assert.Equal(EnvDTE.vsCommandStatus.vsCommandStatusUnsupported, status)
     End Sub
 
