@@ -124,8 +124,8 @@ Public Class Connect
                 Dim cultureInfo As System.Globalization.CultureInfo = New System.Globalization.CultureInfo(_applicationObject.LocaleID)
 
                 ' The resource key is the two-letter language plus "Tools". For LocaleID 1033 the
-                ' culture is en-US, so the key is "enTools".
-                toolsMenuName = resourceManager.GetString(String.Concat(cultureInfo.TwoLetterISOLanguageName, "Tools"))
+                ' culture is en-US, so the key is "enTools". GetString gives Nothing for a missing key.
+                toolsMenuName = If(resourceManager.GetString(String.Concat(cultureInfo.TwoLetterISOLanguageName, "Tools")), "Tools")
             Catch e As System.Exception
                 'We tried to find a localized version of the word Tools, but one was not found.
                 '  Default to the en-US word, which may work for the current culture.

@@ -44,6 +44,7 @@ Public Class ConnectInIdeTests
 
     <Theory>
     <InlineData(9999, ext_ConnectMode.ext_cm_UISetup, "VBVSAddmin|&Options...")>
+    <InlineData(1036, ext_ConnectMode.ext_cm_UISetup, "VBVSAddmin|&Options...")>
     <InlineData(1033, ext_ConnectMode.ext_cm_Startup, "&Options...")>
     Public Sub ToolsMenuAfterConnecting(localeID As Integer, mode As ext_ConnectMode, expected As String)
         Dim ide As New Ide(localeID)
