@@ -6,7 +6,7 @@ Public Class Connect
 
 	Private _applicationObject As EnvDTE80.DTE2
 	Private _addInInstance As EnvDTE.AddIn
-    Dim copyCommand As EnvDTE.Command
+    Dim testCommand As EnvDTE.Command
 
     ''' <summary>
     ''' Holds every control that AddControls places on the Edit and context menus.
@@ -33,19 +33,19 @@ Public Class Connect
 
         ' The position is one past Copy. For example, if Copy is control 5, the new control is
         ' inserted at 6 and Copy keeps its place.
-        controls.Add(copyCommand.AddControl(edit.CommandBar, position))
+        controls.Add(testCommand.AddControl(edit.CommandBar, position))
 
         ' Add the command (after the Copy item) to each context menu
         For Each contextMenuName As String In contextMenuNames
             position = FindCopyOnCommandBar(contextMenuName) + 1
-            controls.Add(copyCommand.AddControl(vsCommandBars(contextMenuName), position))
+            controls.Add(testCommand.AddControl(vsCommandBars(contextMenuName), position))
         Next
     End Sub
 
     Private Sub AddCommands()
 
         ' Add a command to the Commands collection:
-        copyCommand = AddCommand("VBVSAddmin.Connect.Test", "Test", "Test", "Test", 19)
+        testCommand = AddCommand("VBVSAddmin.Connect.Test", "Test", "Test", "Test", 19)
 
     End Sub
 
@@ -149,7 +149,7 @@ Public Class Connect
 
                 'Add a control for the command to the tools menu:
                 command.AddControl(toolsPopup.CommandBar, 1)
-                ' AddCommands must run before AddControls, because AddControls places copyCommand.
+                ' AddCommands must run before AddControls, because AddControls places testCommand.
                 ' Both sit inside this Try, so an ArgumentException from the Tools command above
                 ' skips them as well.
                 AddCommands()
