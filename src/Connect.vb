@@ -195,8 +195,6 @@ Public Class Connect
 		If executeOption = EnvDTE.vsCommandExecOption.vsCommandExecOptionDoDefault Then
 			If commandName = "VBVSAddmin.Connect.VBVSAddmin" Then
 				handled = True
-			Else
-
 			End If
 		End If
 	End Sub
