@@ -77,7 +77,7 @@ Public Class Connect
 
     Private Function FindCommand(ByVal name As String) As EnvDTE.Command
 
-        For Each command As EnvDTE.Command In CType(_applicationObject.Commands, EnvDTE80.Commands2)
+        For Each command As EnvDTE.Command In _applicationObject.Commands
             If command.Name = name Then
                 Return command
             End If
