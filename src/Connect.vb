@@ -145,7 +145,7 @@ Public Class Connect
             '  just make sure you also update the QueryStatus/Exec method to include the new command names.
             Try
                 'Add a command to the Commands collection:
-                Dim command As EnvDTE.Command = commands.AddNamedCommand2(_addInInstance, "VBVSAddmin", "VBVSAddmin", "Executes the command for VBVSAddmin", True, 59, Nothing, CType(EnvDTE.vsCommandStatus.vsCommandStatusSupported + EnvDTE.vsCommandStatus.vsCommandStatusEnabled, Integer), CType(EnvDTE80.vsCommandStyle.vsCommandStylePictAndText, Integer), EnvDTE80.vsCommandControlType.vsCommandControlTypeButton)
+                Dim command As EnvDTE.Command = commands.AddNamedCommand2(_addInInstance, "VBVSAddmin", "VBVSAddmin", "Executes the command for VBVSAddmin", True, 59, Nothing, EnvDTE.vsCommandStatus.vsCommandStatusSupported + EnvDTE.vsCommandStatus.vsCommandStatusEnabled, EnvDTE80.vsCommandStyle.vsCommandStylePictAndText, EnvDTE80.vsCommandControlType.vsCommandControlTypeButton)
 
                 'Add a control for the command to the tools menu:
                 command.AddControl(toolsPopup.CommandBar, 1)
